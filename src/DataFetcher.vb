@@ -137,7 +137,8 @@ Public Class DataFetcher : Implements IDisposable
 
     End Function
     ''' <summary>
-    ''' Behaves the same as the overload without table names.
+    ''' Behaves the same as the overload without table names, and gives the i-th result table the
+    ''' i-th name.
     ''' </summary>
     Public Function ExecuteDataSet(ByVal Query As String, ByRef intRetVal As Integer, ByRef ErrorStirng As String, ByVal TableName() As String) As DataSet
         Try
@@ -145,6 +146,9 @@ Public Class DataFetcher : Implements IDisposable
             Me.iRetVal = 0
             Call Me.GenerateCommand(Query)
             Call Me.FillDataSet()
+            For i As Integer = 0 To Math.Min(TableName.Length, Me.objDataSet.Tables.Count) - 1
+                Me.objDataSet.Tables(i).TableName = TableName(i)
+            Next
             intRetVal = 0
             ErrorStirng = ""
             Me.objcmd = Nothing
@@ -275,18 +279,14 @@ Public Class DataFetcher : Implements IDisposable
         End Try
 
     End Function
-    ''' <summary>
-    ''' Exceptions are rethrown unwrapped, so a SQL failure here reaches ExecuteReader's general
-    ''' handler and is reported as -3, not -2.
-    ''' </summary>
     Private Sub GenerateReader()
         Try
             Call Me.CheckOpenConnection()
             Me.objDataReader = Me.objcmd.ExecuteReader()
-        Catch ex As DBSqlException
+        Catch ex As DBConnectionException
             Throw ex
         Catch ex As Exception
-            Throw ex
+            Throw New DBSqlException(ex.Message)
         End Try
     End Sub
 
@@ -386,7 +386,7 @@ Public Class DataFetcher : Implements IDisposable
     Sub New(ByVal ConnectionString As String)
         Try
             el = New ErrorLog
-            If ConnectionString Is Nothing Or ConnectionString.Length <= 0 Then
+            If ConnectionString Is Nothing OrElse ConnectionString.Length <= 0 Then
                 bAppInstance = False
             Else
                 bAppInstance = True
@@ -516,6 +516,7 @@ Public Class DataFetcher : Implements IDisposable
             Me.objcmd.CommandText = Query
             objcmd.Connection = Me.objconn
             objcmd.CommandTimeout = iCommandTimeout
+            If bIsTransaction Then objcmd.Transaction = objTransaction
         Catch ex As DBConnectionException
             Throw ex
         Catch ex As Exception
@@ -574,7 +575,7 @@ Public Class DBConnectionException
     Private errMsg As String = ""
     Private errVal As String = CStr(0)
     Sub New(ByVal ErrorMessage As String)
-        If ErrorMessage Is Nothing Or ErrorMessage.Trim.Length <= 0 Then
+        If ErrorMessage Is Nothing OrElse ErrorMessage.Trim.Length <= 0 Then
             errMsg = " "
         Else
             errMsg = ErrorMessage
@@ -602,7 +603,7 @@ Public Class DBSqlException
     Private errVal As Integer = CInt(0)
 
     Sub New(ByVal ErrorMessage As String)
-        If ErrorMessage Is Nothing Or ErrorMessage.Trim.Length <= 0 Then
+        If ErrorMessage Is Nothing OrElse ErrorMessage.Trim.Length <= 0 Then
             errMsg = " "
         Else
             errMsg = ErrorMessage

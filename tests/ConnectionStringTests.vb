@@ -21,5 +21,19 @@ Public Class ConnectionStringTests
             Assert.NotEqual("", df.GetLastErrorMessage)
             Assert.False(df.IsConnected)
         End Using
+        For Each blank As String In {Nothing, ""}
+            Using df As New DataFetcher(blank)
+                Assert.Equal(-1, df.GetLastErrorValue)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ErrorsCarryTheirCodeAndASpaceForABlankMessage()
+        Assert.Equal(-1, New DBConnectionException("lost").ErrorValue)
+        Assert.Equal(" ", New DBConnectionException(Nothing).Message)
+        Assert.Equal(-2, New DBSqlException("bad").ErrorValue)
+        Assert.Equal(" ", New DBSqlException(Nothing).Message)
+        Assert.Equal(" ", New DBSqlException("  ").Message)
     End Sub
 End Class

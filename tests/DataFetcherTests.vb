@@ -52,6 +52,9 @@ Public Class DataFetcherTests
             Assert.Equal(-2, ret)
             Assert.Contains("syntax error", err)
             Assert.Equal(err, df.GetLastErrorMessage)
+            ds = df.ExecuteDataSet("SELECT 1 AS A; SELECT 2 AS B", ret, err, New String() {"First", "Second"})
+            Assert.Equal(1L, ds.Tables("First").Rows(0)("A"))
+            Assert.Equal(2L, ds.Tables("Second").Rows(0)("B"))
         End Using
     End Sub
 
@@ -73,6 +76,44 @@ Public Class DataFetcherTests
             Assert.Equal(0, df.GetLastErrorValue)
             Assert.Null(df.ExecuteScalar("SELECT Id FROM Nowhere", ret, err))
             Assert.Equal(-2, ret)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StreamsRows()
+        Using df As DataFetcher = Connect()
+            Dim reader As IDataReader = df.ExecuteReader("SELECT 1 UNION ALL SELECT 2", ret, err)
+            Assert.True(reader.Read())
+            Assert.True(reader.Read())
+            Assert.Equal(2L, reader(0))
+            Assert.False(reader.Read())
+            reader.Close()
+            Assert.Null(df.ExecuteReader("SELECT Id FROM Nowhere", ret, err))
+            Assert.Equal(-2, ret)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TransactionsKeepOrUndoTheirStatements()
+        Dim sum As String = "SELECT total(Id) FROM Kept"
+        Using df As DataFetcher = Connect(), other As DataFetcher = Connect()
+            df.CommitTransaction()
+            df.RollBackTransaction()
+            df.ExecuteQuery("CREATE TABLE Kept (Id INTEGER)", ret, err)
+            df.BeginTransaction()
+            df.ExecuteQuery("INSERT INTO Kept VALUES (1)", ret, err)
+            Assert.Equal(0, df.GetLastErrorValue)
+            df.RollBackTransaction()
+            Assert.Equal(0.0, df.ExecuteScalar(sum, ret, err))
+            df.BeginTransaction()
+            df.ExecuteQuery("INSERT INTO Kept VALUES (2)", ret, err)
+            df.CommitTransaction()
+            Assert.Equal(2.0, other.ExecuteScalar(sum, ret, err))
+            df.BeginTransaction()
+            df.ExecuteQuery("INSERT INTO Kept VALUES (4)", ret, err)
+        End Using
+        Using df As DataFetcher = Connect()
+            Assert.Equal(2.0, df.ExecuteScalar(sum, ret, err))
         End Using
     End Sub
 
