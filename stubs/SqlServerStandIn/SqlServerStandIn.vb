@@ -90,17 +90,17 @@ Public Class SqlServerStandIn
                             RunBatch(w, db, tx, sql)
                         End If
                     Case &HE ' transaction request: 5 begin, 7 commit, 8 rollback
+                        Dim request As Integer = BitConverter.ToUInt16(payload, headers)
                         Dim descriptor As Byte() = BitConverter.GetBytes(1L)
-                        Select Case BitConverter.ToUInt16(payload, headers)
-                            Case 5
-                                tx = db.BeginTransaction()
-                                w.Write(New Byte() {&HE3, &HB, 0, 8, 8}) : w.Write(descriptor) : w.Write(CByte(0))
-                            Case 7, 8
-                                If BitConverter.ToUInt16(payload, headers) = 7 Then tx.Commit() Else tx.Rollback()
-                                tx.Dispose()
-                                tx = Nothing
-                                w.Write(New Byte() {&HE3, &HB, 0, If(BitConverter.ToUInt16(payload, headers) = 7, 9, &HA), 0, 8}) : w.Write(descriptor)
-                        End Select
+                        If request = 5 Then
+                            tx = db.BeginTransaction()
+                            w.Write(New Byte() {&HE3, &HB, 0, 8, 8}) : w.Write(descriptor) : w.Write(CByte(0))
+                        Else
+                            If request = 7 Then tx.Commit() Else tx.Rollback()
+                            tx.Dispose()
+                            tx = Nothing
+                            w.Write(New Byte() {&HE3, &HB, 0, If(request = 7, 9, &HA), 0, 8}) : w.Write(descriptor)
+                        End If
                         Done(w, 0, 0, 0)
                     Case 6 ' ATTENTION
                         Done(w, &H20, 0, 0)
