@@ -74,14 +74,28 @@ Public Class DataFetcher : Implements IDisposable
     Public Sub CommitTransaction()
         ' Does nothing if no transaction was begun.
         If bIsTransaction Then
-            objTransaction.Commit()
-            ReleaseTransaction()
+            Try
+                objTransaction.Commit()
+            Catch ex As Exception
+                iRetVal = -3
+                strErrMsg = ex.Message
+                el.WriteLog(ex.Message)
+            Finally
+                ReleaseTransaction()
+            End Try
         End If
     End Sub
     Public Sub RollBackTransaction()
         If bIsTransaction Then
-            objTransaction.Rollback()
-            ReleaseTransaction()
+            Try
+                objTransaction.Rollback()
+            Catch ex As Exception
+                iRetVal = -3
+                strErrMsg = ex.Message
+                el.WriteLog(ex.Message)
+            Finally
+                ReleaseTransaction()
+            End Try
         End If
     End Sub
     ''' <summary>
@@ -202,6 +216,8 @@ Public Class DataFetcher : Implements IDisposable
             Me.iRetVal = 0
             Call Me.GenerateCommand(Query)
             Call Me.GenerateScalar()
+            intRetVal = 0
+            ErrorStirng = ""
             ExecuteScalar = Me.objRetObject
         Catch ex As DBConnectionException
             Me.iRetVal = ex.ErrorValue
@@ -251,6 +267,8 @@ Public Class DataFetcher : Implements IDisposable
             Me.iRetVal = 0
             Call Me.GenerateCommand(Query)
             Call Me.GenerateReader()
+            intRetVal = 0
+            ErrorStirng = ""
             Me.objcmd = Nothing
             ExecuteReader = Me.objDataReader
         Catch ex As DBConnectionException
@@ -300,6 +318,8 @@ Public Class DataFetcher : Implements IDisposable
             Me.iRetVal = 0
             Call Me.GenerateCommand(Query)
             Call Me.FillDataSet()
+            intRetVal = 0
+            ErrorStirng = ""
             Me.objcmd = Nothing
             ExecuteTable = Me.objDataSet.Tables(TableIndex)
         Catch ex As DBConnectionException
@@ -341,6 +361,8 @@ Public Class DataFetcher : Implements IDisposable
         Try
             Call Me.GenerateCommand(Query)
             i_ret = Me.GenerateQueryOutput
+            intRetVal = 0
+            ErrorStirng = ""
             Return i_ret
         Catch ex As DBConnectionException
             Me.iRetVal = ex.ErrorValue
@@ -488,7 +510,9 @@ Public Class DataFetcher : Implements IDisposable
             End If
 
         Catch ex As Exception
-            ' Any open or database-switch failure becomes a DBConnectionException with code -1.
+            ' Any open or database-switch failure closes the connection and becomes a
+            ' DBConnectionException with code -1.
+            CloseConnection()
             Throw New DBConnectionException(ex.Message)
         End Try
     End Sub

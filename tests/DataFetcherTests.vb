@@ -28,6 +28,7 @@ Public Class DataFetcherTests
 
     <Fact>
     Public Sub PooledStringSwitchesToTheNamedDatabase()
+        Connect("Sales").Dispose()
         Using df As New DataFetcher(fixture.ConnStr("Sales", "Pooling=true;"))
             df.ExecuteQuery("CREATE TABLE Pooled (Id INTEGER)", ret, err)
             Assert.Equal(0, df.GetLastErrorValue)
@@ -36,6 +37,12 @@ Public Class DataFetcherTests
         Using sales As DataFetcher = Connect("Sales"), master As DataFetcher = Connect()
             Assert.Equal(1L, sales.ExecuteScalar(made, ret, err))
             Assert.Equal(0L, master.ExecuteScalar(made, ret, err))
+        End Using
+        Using df As New DataFetcher(fixture.ConnStr("NeverMade", "Pooling=true;"))
+            Assert.Equal(-1, df.GetLastErrorValue)
+            Assert.False(df.IsConnected)
+            Assert.Null(df.ExecuteScalar("SELECT 1", ret, err))
+            Assert.Equal(-1, ret)
         End Using
     End Sub
 
@@ -113,6 +120,13 @@ Public Class DataFetcherTests
             df.ExecuteQuery("INSERT INTO Kept VALUES (4)", ret, err)
         End Using
         Using df As DataFetcher = Connect()
+            df.BeginTransaction()
+            df.CloseConnection()
+            df.CommitTransaction()
+            Assert.Equal(-3, df.GetLastErrorValue)
+            df.RollBackTransaction()
+        End Using
+        Using df As DataFetcher = Connect()
             Assert.Equal(2.0, df.ExecuteScalar(sum, ret, err))
         End Using
     End Sub
@@ -129,7 +143,7 @@ Public Class DataFetcherTests
 
     <Fact>
     Public Sub FailuresAreLoggedAndTheNextSuccessClearsTheCode()
-        Dim log As String = "c:\logs\GenericDBManipulation" & Date.Now.Day & Date.Now.Month & Date.Now.Year & ".txt"
+        Dim log As String = "c:\logs\GenericDBManipulation" & Date.Now.ToString("ddMMyyyy") & ".txt"
         Using df As DataFetcher = Connect()
             df.ExecuteQuery("DROP TABLE NeverMade", ret, err)
             Assert.Equal(-2, df.GetLastErrorValue)
@@ -137,6 +151,13 @@ Public Class DataFetcherTests
             df.ExecuteScalar("SELECT 1", ret, err)
             Assert.Equal(0, df.GetLastErrorValue)
             Assert.Equal("", df.GetLastErrorMessage)
+            For Each succeed As Action In {Sub() df.ExecuteScalar("SELECT 1", ret, err), Sub() df.ExecuteQuery("SELECT 1", ret, err),
+                                           Sub() df.ExecuteTable("SELECT 1", ret, err), Sub() df.ExecuteReader("SELECT 1", ret, err).Close()}
+                df.ExecuteQuery("DROP TABLE NeverMade", ret, err)
+                succeed()
+                Assert.Equal(0, ret)
+                Assert.Equal("", err)
+            Next
         End Using
     End Sub
 

@@ -2,6 +2,7 @@
 ''' Stand-in for Microsoft SQL Server, for this library's runs and tests only. It listens on
 ''' 127.0.0.1, answers the TDS requests that System.Data.SqlClient sends in the library's jobs, and
 ''' hands every SQL batch as written to SQLite, one file &lt;database&gt;.db per database in its folder.
+''' A login makes its database when missing; USE switches only to one that exists.
 ''' Any user name and password are accepted. Start: SqlServerStandIn &lt;port&gt; &lt;folder&gt;.
 ''' </summary>
 Public Class SqlServerStandIn
@@ -81,11 +82,17 @@ Public Class SqlServerStandIn
                         Dim sql As String = Encoding.Unicode.GetString(payload, headers, payload.Length - headers)
                         Dim use As Match = Regex.Match(sql, "^\s*use\s+\[(.+)\]\s*;?\s*$", RegexOptions.IgnoreCase)
                         If use.Success Then
-                            db.Dispose()
-                            db = Open(use.Groups(1).Value)
-                            DatabaseChange(w, use.Groups(1).Value, currentDb)
-                            currentDb = use.Groups(1).Value
-                            Done(w, 0, 0, 0)
+                            ' Only to a database that exists; else an error, and the current one stays.
+                            Try
+                                Dim target As SqliteConnection = Open(use.Groups(1).Value, SqliteOpenMode.ReadWrite)
+                                db.Dispose()
+                                db = target
+                                DatabaseChange(w, use.Groups(1).Value, currentDb)
+                                currentDb = use.Groups(1).Value
+                                Done(w, 0, 0, 0)
+                            Catch ex As SqliteException
+                                Failed(w, ex)
+                            End Try
                         Else
                             RunBatch(w, db, tx, sql)
                         End If
@@ -116,8 +123,8 @@ Public Class SqlServerStandIn
         End Try
     End Sub
 
-    Private Function Open(ByVal database As String) As SqliteConnection
-        Dim db As New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = Path.Combine(folder, database & ".db")}.ToString())
+    Private Function Open(ByVal database As String, Optional ByVal mode As SqliteOpenMode = SqliteOpenMode.ReadWriteCreate) As SqliteConnection
+        Dim db As New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = Path.Combine(folder, database & ".db"), .Mode = mode}.ToString())
         db.Open()
         Return db
     End Function
@@ -139,14 +146,19 @@ Public Class SqlServerStandIn
                 End Using
             End Using
         Catch ex As Exception
-            Token(w, &HAA, Sub(t)
-                               t.Write(If(TypeOf ex Is SqliteException, CType(ex, SqliteException).SqliteErrorCode, 0))
-                               t.Write(New Byte() {1, 16})
-                               t.Write(CUShort(ex.Message.Length)) : t.Write(Encoding.Unicode.GetBytes(ex.Message))
-                               BVarChar(t, "") : BVarChar(t, "") : t.Write(1)
-                           End Sub)
-            Done(w, 2, 0, 0)
+            Failed(w, ex)
         End Try
+    End Sub
+
+    ''' <summary>An ERROR token with the exception's message, and a DONE with the error bit.</summary>
+    Private Shared Sub Failed(ByVal w As BinaryWriter, ByVal ex As Exception)
+        Token(w, &HAA, Sub(t)
+                           t.Write(If(TypeOf ex Is SqliteException, CType(ex, SqliteException).SqliteErrorCode, 0))
+                           t.Write(New Byte() {1, 16})
+                           t.Write(CUShort(ex.Message.Length)) : t.Write(Encoding.Unicode.GetBytes(ex.Message))
+                           BVarChar(t, "") : BVarChar(t, "") : t.Write(1)
+                       End Sub)
+        Done(w, 2, 0, 0)
     End Sub
 
     ''' <summary>
