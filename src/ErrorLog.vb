@@ -10,7 +10,7 @@ Public Class ErrorLog
     Private objsw As System.IO.StreamWriter
 
     Sub New()
-        s_filename = "c:\logs\GenericDBManipulation" & Date.Now.Day & Date.Now.Month & Date.Now.Year & ".txt"
+        s_filename = "c:\logs\GenericDBManipulation" & Date.Now.Day.ToString("00") & Date.Now.Month.ToString("00") & Date.Now.Year & ".txt"
     End Sub
     Public Sub WriteLog(ByVal ErrorMessage As String)
         Try
