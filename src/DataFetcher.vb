@@ -597,14 +597,14 @@ End Class
 Public Class DBConnectionException
     Inherits System.Exception
     Private errMsg As String = ""
-    Private errVal As String = CStr(0)
+    Private errVal As Integer = 0
     Sub New(ByVal ErrorMessage As String)
         If ErrorMessage Is Nothing OrElse ErrorMessage.Trim.Length <= 0 Then
             errMsg = " "
         Else
             errMsg = ErrorMessage
         End If
-        errVal = CStr(-1)
+        errVal = -1
     End Sub
 
     Public Overrides ReadOnly Property Message() As String
@@ -614,7 +614,7 @@ Public Class DBConnectionException
     End Property
     Public ReadOnly Property ErrorValue() As Integer
         Get
-            Return CInt(errVal)
+            Return errVal
         End Get
     End Property
 End Class
@@ -624,7 +624,7 @@ End Class
 Public Class DBSqlException
     Inherits System.Exception
     Private errMsg As String = ""
-    Private errVal As Integer = CInt(0)
+    Private errVal As Integer = 0
 
     Sub New(ByVal ErrorMessage As String)
         If ErrorMessage Is Nothing OrElse ErrorMessage.Trim.Length <= 0 Then
@@ -632,7 +632,7 @@ Public Class DBSqlException
         Else
             errMsg = ErrorMessage
         End If
-        errVal = CInt(-2)
+        errVal = -2
     End Sub
     Public Overrides ReadOnly Property Message() As String
         Get
