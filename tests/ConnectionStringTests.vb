@@ -1,4 +1,4 @@
-''' <summary>The jobs that need no server: the pooled connection string's rewrite, and a failed connection.</summary>
+''' <summary>The parts that need no server: the pooled connection string's rewrite, and a failed connection.</summary>
 Public Class ConnectionStringTests
 
     <Fact>

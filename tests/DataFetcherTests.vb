@@ -11,7 +11,7 @@ Public Class StandInFixture
     End Function
 End Class
 
-''' <summary>Each job of DataFetcher, through the stand-in, with its error path.</summary>
+''' <summary>Each call of DataFetcher, through the stand-in, with its error path.</summary>
 Public Class DataFetcherTests
     Implements IClassFixture(Of StandInFixture)
     Private ReadOnly fixture As StandInFixture

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Stand-in for Microsoft SQL Server, for this library's runs and tests only. It listens on
-''' 127.0.0.1, answers the TDS requests that System.Data.SqlClient sends in the library's jobs, and
+''' 127.0.0.1, answers the TDS requests that System.Data.SqlClient sends for this library's calls, and
 ''' hands every SQL batch as written to SQLite, one file &lt;database&gt;.db per database in its folder.
 ''' A login makes its database when missing; USE switches only to one that exists.
 ''' Any user name and password are accepted. Start: SqlServerStandIn &lt;port&gt; &lt;folder&gt;.
